@@ -525,6 +525,19 @@ Public Class comprobar_reservas
 
     End Function
 
+    ''' <summary>
+    ''' Las celdas de la tabla de una reserva de TelPark: el texto de cada nodo, sin espacios y sin los vacíos
+    ''' </summary>
+    Protected Function tabla_telpark(elementos As List(Of String)) As List(Of String)
+        Dim listado As New List(Of String)
+        For Each elemento In elementos
+            If Trim(elemento) <> "" Then
+                listado.Add(Trim(elemento))
+            End If
+        Next
+        Return listado
+    End Function
+
     Protected Sub tabla(html As String, wtabla As DataTable)
 
         Dim texto As String = ""
