@@ -1,7 +1,6 @@
 ' Stand-in for Microsoft's sign-in service (login.microsoftonline.com): what MSAL's AcquireTokenForClient asks for,
 ' i.e. instance discovery (GET /common/discovery/instance) and the client-credentials token (POST /<tenant>/oauth2/v2.0/token).
-' HTTPS on 127.0.0.1:443. Args: [cert.pem key.pem] (else env SIGNIN_CERT/SIGNIN_KEY, else $STUBS_RUN/certs/login.microsoftonline.com.pem/.key)
-' Optional env SIGNIN_CLIENT_ID / SIGNIN_CLIENT_SECRET: when set, only that client is accepted.
+' HTTPS on 127.0.0.1:443 with $STUBS_RUN/certs/login.microsoftonline.com.pem/.key (stubs/certs.sh).
 Imports System.Net
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
@@ -13,15 +12,12 @@ Imports Microsoft.Extensions.Hosting
 Imports Microsoft.Extensions.Logging
 
 Module SignIn
-    Function Opcion(args As String(), i As Integer, env As String, nombre As String) As String
-        If args.Length > i Then Return args(i)
-        If Not String.IsNullOrEmpty(Environment.GetEnvironmentVariable(env)) Then Return Environment.GetEnvironmentVariable(env)
+    Function Certificado(nombre As String) As String
         Return IO.Path.Combine(If(Environment.GetEnvironmentVariable("STUBS_RUN"), "/tmp/comprobarreservas-run"), "certs", nombre)
     End Function
 
     Sub Main(args As String())
-        Dim cert = X509Certificate2.CreateFromPemFile(Opcion(args, 0, "SIGNIN_CERT", "login.microsoftonline.com.pem"),
-                                                      Opcion(args, 1, "SIGNIN_KEY", "login.microsoftonline.com.key"))
+        Dim cert = X509Certificate2.CreateFromPemFile(Certificado("login.microsoftonline.com.pem"), Certificado("login.microsoftonline.com.key"))
         Dim builder = WebApplication.CreateBuilder(New WebApplicationOptions With {.ContentRootPath = AppContext.BaseDirectory})
         builder.Logging.SetMinimumLevel(LogLevel.Warning)
         builder.WebHost.ConfigureKestrel(Sub(k) k.Listen(IPAddress.Loopback, 443, Sub(l) l.UseHttps(cert)))
@@ -73,16 +69,8 @@ Module SignIn
             If Not req.HasFormContentType Then Await Fallo(ctx, 400, "invalid_request", "form body expected") : Return
             Dim f = Await req.ReadFormAsync()
             Dim id = f("client_id").ToString(), secreto = f("client_secret").ToString(), scope = f("scope").ToString()
-            Dim idBueno = Environment.GetEnvironmentVariable("SIGNIN_CLIENT_ID"), secretoBueno = Environment.GetEnvironmentVariable("SIGNIN_CLIENT_SECRET")
-            If f("grant_type").ToString() <> "client_credentials" Then
-                Await Fallo(ctx, 400, "unsupported_grant_type", "only client_credentials") : Return
-            ElseIf id = "" Then
-                Await Fallo(ctx, 400, "invalid_request", "client_id missing") : Return
-            ElseIf secreto = "" OrElse (Not String.IsNullOrEmpty(idBueno) AndAlso id <> idBueno) OrElse
-                   (Not String.IsNullOrEmpty(secretoBueno) AndAlso secreto <> secretoBueno) Then
-                Await Fallo(ctx, 401, "invalid_client", "client authentication failed") : Return
-            ElseIf Not scope.EndsWith("/.default") Then
-                Await Fallo(ctx, 400, "invalid_scope", "scope must be <resource>/.default") : Return
+            If id = "" OrElse secreto = "" OrElse Not scope.EndsWith("/.default") Then
+                Await Fallo(ctx, 401, "invalid_client", "client_id, client_secret and a <resource>/.default scope expected") : Return
             End If
             ' An unsigned JWT issued to the client that asked (nothing here checks its signature).
             Dim ahora = DateTimeOffset.UtcNow.ToUnixTimeSeconds()

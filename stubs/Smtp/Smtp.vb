@@ -1,7 +1,6 @@
 ' Stand-in for the SMTP server smtp.office365.com:587: STARTTLS, AUTH LOGIN/PLAIN, and delivery of each message
 ' into the mail store (MailStore.vb): one copy in the Inbox of every envelope recipient (RCPT TO, so Bcc too).
-' Args: [cert.pem key.pem]  (else env SMTP_CERT/SMTP_KEY, else $STUBS_RUN/certs/smtp.office365.com.pem/.key)
-' Env MAIL_STORE (required); optional SMTP_USER / SMTP_PASSWORD: when set, only those credentials are accepted.
+' Certificate $STUBS_RUN/certs/smtp.office365.com.pem/.key (stubs/certs.sh); env MAIL_STORE is the store's root.
 Imports System.Buffers
 Imports System.IO
 Imports System.Net
@@ -17,9 +16,7 @@ Imports SmtpServer.Protocol
 Imports SmtpServer.Storage
 
 Module Smtp
-    Function Opcion(args As String(), i As Integer, env As String, nombre As String) As String
-        If args.Length > i Then Return args(i)
-        If Not String.IsNullOrEmpty(Environment.GetEnvironmentVariable(env)) Then Return Environment.GetEnvironmentVariable(env)
+    Function Certificado(nombre As String) As String
         Return Path.Combine(If(Environment.GetEnvironmentVariable("STUBS_RUN"), "/tmp/comprobarreservas-run"), "certs", nombre)
     End Function
 
@@ -36,9 +33,7 @@ Module Smtp
     End Class
 
     Function Aceptar(usuario As String, clave As String) As Boolean
-        Dim u = Environment.GetEnvironmentVariable("SMTP_USER"), c = Environment.GetEnvironmentVariable("SMTP_PASSWORD")
-        Return usuario <> "" AndAlso clave <> "" AndAlso (String.IsNullOrEmpty(u) OrElse String.Equals(u, usuario, StringComparison.OrdinalIgnoreCase)) AndAlso
-               (String.IsNullOrEmpty(c) OrElse c = clave)
+        Return usuario <> "" AndAlso clave <> ""
     End Function
 
     <System.Runtime.InteropServices.DllImport("libc")>
@@ -53,8 +48,7 @@ Module Smtp
                                              "MinProtocol = TLSv1", "CipherString = DEFAULT:@SECLEVEL=0", ""}))
         setenv("OPENSSL_CONF", cnf, 1)
         If String.IsNullOrEmpty(Environment.GetEnvironmentVariable("MAIL_STORE")) Then Console.Error.WriteLine("MAIL_STORE is not set") : Environment.Exit(2)
-        Dim cert = X509Certificate2.CreateFromPemFile(Opcion(args, 0, "SMTP_CERT", "smtp.office365.com.pem"),
-                                                      Opcion(args, 1, "SMTP_KEY", "smtp.office365.com.key"))
+        Dim cert = X509Certificate2.CreateFromPemFile(Certificado("smtp.office365.com.pem"), Certificado("smtp.office365.com.key"))
         Dim opciones = New SmtpServerOptionsBuilder().ServerName("smtp.office365.com").
             Endpoint(Sub(b) b.Endpoint(New IPEndPoint(IPAddress.Loopback, 587)).IsSecure(False).Certificate(cert).
                          AuthenticationRequired(True).AllowUnsecureAuthentication(False).
