@@ -2,7 +2,8 @@
 # Starts what the program and its tests need on this machine, then runs the command given with Microsoft's host names
 # pointing at the stand-ins (stubs/hosts as /etc/hosts in a private mount namespace; the machine's file is untouched):
 # PostgreSQL and the SQL Server stand-in over it (Parkingestion and saga), MariaDB with MisParkings' databases,
-# the sign-in (443) and SMTP (587) stand-ins over the mail store $MAIL_STORE. Runs as root.
+# the sign-in (443) and SMTP (587) stand-ins over the mail store $MAIL_STORE, and the receipt printer as COM2 in the
+# working folders of the program (the repository) and of the test host. Runs as root.
 set -euo pipefail
 cd "$(dirname "$0")/.."
 export STUBS_RUN=${STUBS_RUN:-/tmp/comprobarreservas-run}
@@ -27,5 +28,6 @@ for s in SqlServer:1433 SignIn:443 Smtp:587; do
   abierto "${s#*:}" || { setsid dotnet "$STUBS_RUN/${s%:*}/${s%:*}.dll" </dev/null >"$STUBS_RUN/${s%:*}.log" 2>&1 & }
 done
 for p in 1433 443 587; do esperar $p; done
+bash stubs/printer.sh "$PWD" "$PWD/tests/bin/Debug/net48"
 
 exec unshare -m sh -c 'mount --bind "$0" /etc/hosts && exec "$@"' "$PWD/stubs/hosts" "$@"

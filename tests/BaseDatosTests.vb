@@ -14,13 +14,31 @@ Public Class BaseDatosTests
         Assert.Equal(1, anadir_factura(7, 2026, 0, 103))
         Assert.Equal(1, anadir_factura(5, 2027, 0, 104))
         Assert.Equal("5/2026/2", buscar_numero_factura(102))
+    End Sub
 
-        ' El recibo lee el parking y su razón social y solo se para al abrir la impresora (no hay puerto serie aquí).
+    <Fact>
+    Public Sub imprimir_factura_saca_el_recibo_de_la_reserva_por_la_impresora()
+        Vaciar("facturas", "parking", "razonsocial", "reservas", "clientes")
         Consultar("INSERT INTO razonsocial (idrazonsocial, nombre, cif, direccion, cp, ciudad, provincia) VALUES (1, @p0, @p1, @p2, @p3, @p4, @p5)", "Aparcamientos SL", "B00000000", "Calle Mayor 1", "28001", "Madrid", "Madrid")
         Consultar("INSERT INTO parking (idparking, nombre, direccion, codigopostal, ciudad, provincia, idrazonsocial, horario1, horario2) VALUES (5, @p0, @p1, @p2, @p3, @p4, 1, @p5, @p6)", "Parking Avanilles", "Avenida 2", "46001", "Valencia", "Valencia", "24 h", "")
-        Dim ex = Record.Exception(Sub() imprimir_factura(102, 5, 0))
-        Assert.IsNotType(Of SqlException)(ex)
-        Assert.IsAssignableFrom(Of IOException)(ex)
+        Consultar("INSERT INTO clientes (idcliente, factura_nombre, factura_nif, factura_direccion, factura_codigo_postal, factura_ciudad, factura_provincia) VALUES (31, @p0, @p1, @p2, @p3, @p4, @p5)", "Transportes Pérez", "b22222222", "Calle Colón 3", "46004", "Valencia", "Valencia")
+        Dim reserva = CInt(Consultar("INSERT INTO reservas (parking, localizador, entrada, salida, importe_manual, descuento, observaciones) VALUES (5, @p0, @p1, @p2, 32.25, 2, @p3); SELECT max(idreserva) FROM reservas", "TP-F1", #12/1/2026 9:10#, #12/3/2026 20:35#, "Llaves en caja").Rows(0)(0))
+        anadir_factura(5, 2026, 31, reserva)
+
+        Dim impresora = Path.Combine(Environment.GetEnvironmentVariable("STUBS_RUN"), "impresora.txt")
+        Dim antes = If(File.Exists(impresora), New FileInfo(impresora).Length, 0)
+        imprimir_factura(reserva, 5, 31)
+        Dim recibo = ""
+        For i = 1 To 50
+            Threading.Thread.Sleep(100)
+            Dim bytes = File.ReadAllBytes(impresora)
+            recibo = Text.Encoding.GetEncoding(850).GetString(bytes, CInt(antes), CInt(bytes.Length - antes))
+            If recibo.Contains(Chr(27) & Chr(12) & Chr(1)) Then Exit For
+        Next
+        Dim lineas = recibo.Split(Chr(10))
+        Assert.Equal({"FACTURA N:5/2026/1", Today.ToShortDateString, "-------------------------------", "FACTURADO A:", "TRANSPORTES PÉREZ", "B22222222", "CALLE COLÓN 3", "46004 / VALENCIA / VALENCIA", "-------------------------------", "RESERVA TP-F1        30,25", "ENTRADA:", CStr(#12/1/2026 9:10#), "SALIDA:", CStr(#12/3/2026 20:35#), "ESTANCIA:", "2d11h25m", "Llaves en caja", "-------------------------------", "SUBTOTAL: 25,00", "IVA: 5,25", "TOTAL: 30,25"}, lineas.SkipWhile(Function(l) Not l.StartsWith("FACTURA N:")).Take(21))
+        Assert.Equal("EMITIDO POR:", lineas(0))
+        Assert.EndsWith(Chr(27) & Chr(109) & Chr(27) & Chr(12) & Chr(1), recibo)
     End Sub
 
     <Fact>
