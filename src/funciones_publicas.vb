@@ -52,8 +52,10 @@ Public Module funciones_publicas
         Dim matricula, telefono As String
         Dim numero_parkapp As Integer = 0
         Dim numero_otros As Integer = 0
+        Dim numero_actual As Integer
         While eachm >= 1
             Try
+                numero_actual = eachm
                 nombre_parking = ""
                 localizador = ""
                 proveedor = ""
@@ -314,10 +316,12 @@ Public Module funciones_publicas
                 End If
 
             Catch ex As Exception
-                eachm = eachm - 1
+                mensajes_procesados.Remove(numero_actual)
+                eachm = numero_actual - 1
             End Try
 
         End While
+        client.Dispose()
 
         For Each localizador_cancelado In reservas_canceladas
             anular_reserva_en_bd(localizador_cancelado)
@@ -431,7 +435,7 @@ Public Module funciones_publicas
 
         Try
             Using client As New Pop3Client()
-                client.Connect("pop.1and1.es", 995, True)
+                client.Connect("outlook.office365.com", 995, True)
                 client.Authenticate("reservas@empresa.example", "<password>")
                 client.DeleteMessage(messageNumber)
             End Using

@@ -51,7 +51,7 @@ Public Class CorreoTests
     End Sub
 
     <Fact>
-    Public Sub importar_reservas_guarda_y_anula_las_de_elparking_y_telpark_y_avisa_de_la_que_cae_en_un_dia_cerrado()
+    Public Sub importar_reservas_guarda_y_anula_las_de_elparking_y_telpark_avisa_de_la_que_cae_en_un_dia_cerrado_y_deja_la_que_falla()
         Preparar("Otros")
         Consultar("UPDATE parking SET equipos = @p0 WHERE idparking = 4", "ImasDtres")
         Consultar("INSERT INTO apps_reservas (nombre, correo) VALUES (@p0, @p1)", "TelPark", "cancelarmireserva@telpark.com")
@@ -61,6 +61,8 @@ Public Class CorreoTests
             "<tr><td>Teléfono del cliente</td><td></td><td>600111222</td></tr><tr><td>Precio:</td><td></td><td>15.90 €</td></tr>" &
             "<tr><td>Periodo reservado</td><td></td><td></td><td>De 17 mar. 2027 a las 10:00 hasta el viernes, 19 mar. 2027 a las 18:00</td></tr></table>"
         Enviar("reservas@elparking.com", Reservas, "Se ha realizado una reserva EP-1", elparking("Parking La Latina", "EP-1"))
+        Enviar("reservas@telpark.com", Reservas, "Nueva reserva #TP-66", "<table><tr><td>Reserva:#TP-66</td></tr><tr><td>Parking:Parking Nuevo Sol</td></tr>" &
+            "<tr><td>Entrada:17/03/2027 10:00</td></tr><tr><td>Salida:18/03/2027 12:00</td></tr></table>")
         Enviar("reservas@elparking.com", Reservas, "Se ha realizado una reserva EP-2", elparking("Parking Ventas", "EP-2"))
         Enviar("reservas@telpark.com", Reservas, "Nueva reserva #TP-55", "<table><tr><td>Reserva:#TP-55</td></tr><tr><td>Parking:Parking Reina Victoria</td></tr>" &
             "<tr><td>Matrícula:5678 DEF</td></tr><tr><td>Entrada:17/03/2027 10:00</td></tr><tr><td>Salida:18/03/2027 12:00</td></tr><tr><td>Precio (IVA incluido) 20.00</td></tr></table>")
@@ -73,7 +75,7 @@ Public Class CorreoTests
             Concat(Consultar("SELECT * FROM reservas WHERE localizador = @p0", "#TP-55").Rows.Cast(Of DataRow)).ToList()
         Assert.Equal({"EP-1 7 ElParking 1234ABC 15,90 17/03/2027 10:00:00 19/03/2027 18:00:00 0 1", "#TP-55 10 TelPark 5678DEF 20,00 17/03/2027 10:00:00 18/03/2027 12:00:00 1 1"},
                      filas.Select(Function(f) String.Join(" ", {f("localizador"), f("parking"), f("empresa"), f("matricula"), f("importe_manual"), f("entrada"), f("salida"), f("envio_cancelacion"), f("anulada")})))
-        Assert.Empty(Asuntos(Reservas, "Inbox"))
+        Assert.Equal({"Nueva reserva #TP-66"}, Asuntos(Reservas, "Inbox"))
         Assert.Equal({"Reserva sin plaza: #TP-55"}, Asuntos("cancelarmireserva@telpark.com", "Inbox"))
         Assert.Equal({"Reserva sin plaza: #TP-55"}, Asuntos("responsable3@empresa.example", "Inbox"))
     End Sub

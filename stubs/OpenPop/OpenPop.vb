@@ -8,11 +8,18 @@ Namespace OpenPop.Pop3
         Implements IDisposable
         Private ficheros As String() ' the maildrop numbered at authentication: message n = ficheros(n - 1), arrival order
         Private ReadOnly marcados As New HashSet(Of Integer)
+        ' Maildrops held by a session: as in POP3, the lock is taken at authentication and let go at QUIT.
+        Private Shared ReadOnly bloqueados As New HashSet(Of String)
+        Private buzon As String
 
         Public Sub Connect(hostname As String, port As Integer, useSsl As Boolean)
         End Sub
 
         Public Sub Authenticate(username As String, password As String)
+            SyncLock bloqueados
+                If Not bloqueados.Add(username.ToLowerInvariant()) Then Throw New InvalidOperationException("-ERR maildrop already locked")
+            End SyncLock
+            buzon = username.ToLowerInvariant()
             ficheros = MailStore.Listar(username, MailStore.Inbox)
         End Sub
 
@@ -32,7 +39,7 @@ Namespace OpenPop.Pop3
             Return New OpenPop.Mime.Message(MimeMessage.Load(Fichero(messageNumber)))
         End Function
 
-        ' Marks only; the message leaves the mailbox when the client is disposed (QUIT).
+        ' Marks only; the message leaves the mailbox when the client is disposed (QUIT), which also lets go of the lock.
         Public Sub DeleteMessage(messageNumber As Integer)
             Fichero(messageNumber)
             marcados.Add(messageNumber)
@@ -45,6 +52,10 @@ Namespace OpenPop.Pop3
                 Next
             End If
             ficheros = Nothing : marcados.Clear()
+            SyncLock bloqueados
+                If buzon IsNot Nothing Then bloqueados.Remove(buzon)
+            End SyncLock
+            buzon = Nothing
         End Sub
     End Class
 End Namespace
