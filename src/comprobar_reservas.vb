@@ -228,7 +228,7 @@ Public Class comprobar_reservas
             doc.LoadHtml(myEmailSession.Body)
 
             Dim myDivs As HtmlNodeCollection = doc.DocumentNode.SelectNodes("//div")
-            For Each node As HtmlNode In doc.DocumentNode.SelectNodes("//text()")
+            For Each node As HtmlNode In If(doc.DocumentNode.SelectNodes("//text()"), New HtmlNodeCollection(doc.DocumentNode))
                 elements.Add(node.InnerText)
             Next
 
@@ -546,7 +546,7 @@ Public Class comprobar_reservas
         Dim myDivs As HtmlNodeCollection = doc.DocumentNode.SelectNodes("//div")
 
 
-        For Each node As HtmlNode In doc.DocumentNode.SelectNodes("//text()")
+        For Each node As HtmlNode In If(doc.DocumentNode.SelectNodes("//text()"), New HtmlNodeCollection(doc.DocumentNode))
             texto = texto + vbCrLf + node.InnerText
         Next
 

@@ -30,6 +30,7 @@ Public Class CorreoTests
         Enviar("reservas@telpark.com", Reservas, "Telpark Reserva TP-ANTIGUA", TablaTelpark("TP-ANTIGUA", "Parking Ventas", "9.00 €"))
         Enviar("noreply@elparking.com", Reservas, "Se ha realizado una reserva", "<p>ElParking</p>")
         Enviar("reservas@telpark.com", Reservas, "Cancelacion reserva TP-0999", "<p>Cancelada</p>")
+        Enviar("avisos@parclick.com", Reservas, "Aviso sin texto", "")
 
         Using formulario As New comprobar_reservas()
             formulario.Show()
@@ -40,7 +41,7 @@ Public Class CorreoTests
         Assert.Equal({dia1.AddHours(10), dia2.AddHours(18)}, {CDate(fila("entrada")), CDate(fila("salida"))})
         Assert.Equal(1, Consultar("SELECT * FROM reservas WHERE localizador = @p0", "TP-ANTIGUA").Rows.Count)
         Assert.Equal({"Cancelacion reserva TP-0999"}, Asuntos(Reservas, "Inbox"))
-        Assert.Equal({"Telpark Reserva TP-1001", "Telpark Reserva TP-ANTIGUA", "Se ha realizado una reserva"}, Asuntos(Reservas, "Deleted Items"))
+        Assert.Equal({"Telpark Reserva TP-1001", "Telpark Reserva TP-ANTIGUA", "Se ha realizado una reserva", "Aviso sin texto"}, Asuntos(Reservas, "Deleted Items"))
 
         Assert.Equal({dia1, dia2}, Consultar("SELECT fecha FROM cierres_disponibilidad WHERE parking = 10 AND forzoso = 0 ORDER BY fecha").Rows.Cast(Of DataRow).Select(Function(r) CDate(r(0))))
         Assert.Equal(0, comprobar_cierre_existe(dia1, 4))
