@@ -147,8 +147,11 @@ Public Class comprobar_reservas
         myCommand.Parameters.AddWithValue("@ocupacion", ocupacion)
         myCommand.Parameters.AddWithValue("@forzoso", forzoso)
         myCommand.Parameters.AddWithValue("@fecha_creacion", Convert.ToDateTime(Now).ToShortDateString)
-        o = myCommand.ExecuteNonQuery
-        myConnection.Close()
+        Try
+            o = myCommand.ExecuteNonQuery
+        Finally
+            myConnection.Close()
+        End Try
     End Sub
 
     Protected Sub importar_reservas_nuevo()
@@ -562,16 +565,16 @@ Public Class comprobar_reservas
 
                     Dim row As DataRow = wtabla.NewRow
 
-                    row("Nombre") = Trim(div.SelectNodes("//p")(7).InnerText)
-                    row("Telefono") = Trim(div.SelectNodes("//p")(9).InnerText)
-                    row("Entrada") = Trim(div.SelectNodes("//p")(11).InnerText)
-                    row("Salida") = Trim(div.SelectNodes("//p")(11).InnerText)
-                    row("Identificador") = Trim(div.SelectNodes("//p")(13).InnerText)
-                    row("Matricula") = Trim(div.SelectNodes("//p")(15).InnerText)
-                    row("Precio") = Trim(div.SelectNodes("//p")(17).InnerText)
-                    row("Columna8") = Trim(div.SelectNodes("//p")(3).InnerText)
-                    row("Columna9") = Trim(div.SelectNodes("//p")(4).InnerText)
-                    row("Columna10") = Trim(div.SelectNodes("//p")(6).InnerText)
+                    row("Nombre") = Trim(div.SelectNodes(".//p")(7).InnerText)
+                    row("Telefono") = Trim(div.SelectNodes(".//p")(9).InnerText)
+                    row("Entrada") = Trim(div.SelectNodes(".//p")(11).InnerText)
+                    row("Salida") = Trim(div.SelectNodes(".//p")(11).InnerText)
+                    row("Identificador") = Trim(div.SelectNodes(".//p")(13).InnerText)
+                    row("Matricula") = Trim(div.SelectNodes(".//p")(15).InnerText)
+                    row("Precio") = Trim(div.SelectNodes(".//p")(17).InnerText)
+                    row("Columna8") = Trim(div.SelectNodes(".//p")(3).InnerText)
+                    row("Columna9") = Trim(div.SelectNodes(".//p")(4).InnerText)
+                    row("Columna10") = Trim(div.SelectNodes(".//p")(6).InnerText)
 
 
                     wtabla.Rows.Add(row)

@@ -543,9 +543,9 @@ Public Module funciones_publicas
     End Function
     Public Function limpiar_caracteres(ByVal HTMLCode As String) As String
         Dim result As String = HTMLCode.Replace(vbTab, "")
-        While result Like vbTab & "*"
-            result = Regex.Replace(HTMLCode, vbTab, "")
-            result = Regex.Replace(HTMLCode, "&", "")
+        While result Like "*&*"
+            result = Regex.Replace(result, vbTab, "")
+            result = Regex.Replace(result, "&", "")
         End While
         Return result
     End Function
@@ -645,8 +645,11 @@ Public Module funciones_publicas
         myCommand.Parameters.AddWithValue("@ocupacion", ocupacion)
         myCommand.Parameters.AddWithValue("@forzoso", forzoso)
         myCommand.Parameters.AddWithValue("@fecha_creacion", System.Convert.ToDateTime(Now).ToShortDateString)
-        o = myCommand.ExecuteNonQuery
-        conn.Close()
+        Try
+            o = myCommand.ExecuteNonQuery
+        Finally
+            conn.Close()
+        End Try
     End Sub
     Public Sub anular_cierre_bd(parking As Integer, fecha As DateTime)
         Dim conn As New SqlConnection
@@ -659,8 +662,11 @@ Public Module funciones_publicas
         myCommand.Parameters.AddWithValue("@parking", parking)
         myCommand.Parameters.AddWithValue("@fecha", fecha)
 
-        o = myCommand.ExecuteNonQuery
-        conn.Close()
+        Try
+            o = myCommand.ExecuteNonQuery
+        Finally
+            conn.Close()
+        End Try
     End Sub
     Public Sub enviar_mail_cierre(parking As String, fecha As DateTime, equipos As String)
 
@@ -1046,101 +1052,104 @@ Public Module funciones_publicas
             Dim sp As New System.IO.Ports.SerialPort("COM2", 19200, System.IO.Ports.Parity.None, 8, System.IO.Ports.StopBits.One)
             sp.Encoding = System.Text.Encoding.GetEncoding(850)
             sp.Open()
-            sp.WriteLine("EMITIDO POR:")
-            sp.WriteLine(razonsocial)
-            sp.WriteLine(cif)
-            sp.WriteLine(azonsocial_direccion)
-            sp.WriteLine(razonsocial_cp & " / " & razonsocial_ciudad & " / " & razonsocial_provincia)
-            sp.WriteLine("-------------------------------")
-            sp.WriteLine("EXPEDIDO EN:")
-            sp.WriteLine(nombre)
-            sp.WriteLine(direccionp)
-            sp.WriteLine(codigo & " / " & ciudad & " / " & provincia)
-            sp.WriteLine("FACTURA N:" & buscar_numero_factura(operacion))
-            sp.WriteLine(System.DateTime.Now.ToShortDateString)
-            sp.WriteLine("-------------------------------")
-            myCommand = New SqlCommand("SELECT * from vista_imprimir_recibo where idoperaciones=@idoperaciones", conn)
-            myCommand.Parameters.AddWithValue("@idoperaciones", operacion)
-            dr_line = myCommand.ExecuteReader
-            Dim fechas As Integer = 0
+            Try
+                sp.WriteLine("EMITIDO POR:")
+                sp.WriteLine(razonsocial)
+                sp.WriteLine(cif)
+                sp.WriteLine(azonsocial_direccion)
+                sp.WriteLine(razonsocial_cp & " / " & razonsocial_ciudad & " / " & razonsocial_provincia)
+                sp.WriteLine("-------------------------------")
+                sp.WriteLine("EXPEDIDO EN:")
+                sp.WriteLine(nombre)
+                sp.WriteLine(direccionp)
+                sp.WriteLine(codigo & " / " & ciudad & " / " & provincia)
+                sp.WriteLine("FACTURA N:" & buscar_numero_factura(operacion))
+                sp.WriteLine(System.DateTime.Now.ToShortDateString)
+                sp.WriteLine("-------------------------------")
+                myCommand = New SqlCommand("SELECT * from vista_imprimir_recibo where idoperaciones=@idoperaciones", conn)
+                myCommand.Parameters.AddWithValue("@idoperaciones", operacion)
+                dr_line = myCommand.ExecuteReader
+                Dim fechas As Integer = 0
 
-            While dr_line.Read
-                If fechas = 0 Then
-                    sp.WriteLine("FACTURADO A:")
-                    If Not IsDBNull(dr_line("nombre")) Then
+                While dr_line.Read
+                    If fechas = 0 Then
+                        sp.WriteLine("FACTURADO A:")
+                        If Not IsDBNull(dr_line("nombre")) Then
 
-                        sp.WriteLine(dr_line("nombre").ToString.ToUpper)
+                            sp.WriteLine(dr_line("nombre").ToString.ToUpper)
 
-                        sp.WriteLine(dr_line("cif").ToString.ToUpper)
-                        sp.WriteLine(dr_line("direccion").ToString.ToUpper)
-                        sp.WriteLine(If(IsDBNull(dr_line("cp")), "", dr_line("cp") & " / ") & If(IsDBNull(dr_line("ciudad")), "", dr_line("ciudad").ToString.ToUpper & " / ") & If(IsDBNull(dr_line("provincia")), "", dr_line("provincia").ToString.ToUpper))
-                    Else
+                            sp.WriteLine(dr_line("cif").ToString.ToUpper)
+                            sp.WriteLine(dr_line("direccion").ToString.ToUpper)
+                            sp.WriteLine(If(IsDBNull(dr_line("cp")), "", dr_line("cp") & " / ") & If(IsDBNull(dr_line("ciudad")), "", dr_line("ciudad").ToString.ToUpper & " / ") & If(IsDBNull(dr_line("provincia")), "", dr_line("provincia").ToString.ToUpper))
+                        Else
 
-                        Using conn2 As New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("ParkingestionConnectionString").ConnectionString)
-                            ' Open the connection
+                            Using conn2 As New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("ParkingestionConnectionString").ConnectionString)
+                                ' Open the connection
 
-                            conn2.Open()
+                                conn2.Open()
 
 
-                            myCommand2 = New SqlCommand("SELECT * from clientes where idcliente=@idcliente", conn2)
-                            myCommand2.Parameters.AddWithValue("@idcliente", idcliente)
-                            dr_line2 = myCommand2.ExecuteReader
+                                myCommand2 = New SqlCommand("SELECT * from clientes where idcliente=@idcliente", conn2)
+                                myCommand2.Parameters.AddWithValue("@idcliente", idcliente)
+                                dr_line2 = myCommand2.ExecuteReader
 
-                            While dr_line2.Read
+                                While dr_line2.Read
 
-                                sp.WriteLine(dr_line2("factura_nombre").ToString.ToUpper)
-                                sp.WriteLine(dr_line2("factura_nif").ToString.ToUpper)
-                                sp.WriteLine(dr_line2("factura_direccion").ToString.ToUpper)
-                                sp.WriteLine(If(IsDBNull(dr_line2("factura_codigo_postal")), "", dr_line2("factura_codigo_postal") & " / ") & If(IsDBNull(dr_line2("factura_ciudad")), "", dr_line2("factura_ciudad").ToString.ToUpper & " / ") & If(IsDBNull(dr_line2("factura_provincia")), "", dr_line2("factura_provincia").ToString.ToUpper))
+                                    sp.WriteLine(dr_line2("factura_nombre").ToString.ToUpper)
+                                    sp.WriteLine(dr_line2("factura_nif").ToString.ToUpper)
+                                    sp.WriteLine(dr_line2("factura_direccion").ToString.ToUpper)
+                                    sp.WriteLine(If(IsDBNull(dr_line2("factura_codigo_postal")), "", dr_line2("factura_codigo_postal") & " / ") & If(IsDBNull(dr_line2("factura_ciudad")), "", dr_line2("factura_ciudad").ToString.ToUpper & " / ") & If(IsDBNull(dr_line2("factura_provincia")), "", dr_line2("factura_provincia").ToString.ToUpper))
 
-                            End While
+                                End While
 
-                            dr_line2.Close()
-                        End Using
+                                dr_line2.Close()
+                            End Using
+
+                        End If
+                        sp.WriteLine("-------------------------------")
+                        fechas = 1
+                    End If
+                    sp.WriteLine(dr_line("concepto") & "        " & dr_line("importe"))
+                    precio_total = precio_total + CDbl(dr_line("importe"))
+                    If Not IsDBNull(dr_line("dia_entrada")) Then
+                        sp.WriteLine("ENTRADA:")
+                        sp.WriteLine(dr_line("dia_entrada"))
+                        sp.WriteLine("SALIDA:")
+                        sp.WriteLine(dr_line("dia_salida"))
+                        sp.WriteLine("ESTANCIA:")
+
+                        sp.WriteLine(dr_line("Days") & "d" & dr_line("Hours") & "h" & dr_line("Minutes") & "m")
+
 
                     End If
-                    sp.WriteLine("-------------------------------")
-                    fechas = 1
-                End If
-                sp.WriteLine(dr_line("concepto") & "        " & dr_line("importe"))
-                precio_total = precio_total + CDbl(dr_line("importe"))
-                If Not IsDBNull(dr_line("dia_entrada")) Then
-                    sp.WriteLine("ENTRADA:")
-                    sp.WriteLine(dr_line("dia_entrada"))
-                    sp.WriteLine("SALIDA:")
-                    sp.WriteLine(dr_line("dia_salida"))
-                    sp.WriteLine("ESTANCIA:")
+                    If Not IsDBNull(dr_line("Mensualidad")) Then
+                        sp.WriteLine(dr_line("Mensualidad"))
+                    End If
+                    If Not IsDBNull(dr_line("observaciones")) And IsDBNull(dr_line("Mensualidad")) Then
+                        sp.WriteLine(dr_line("observaciones"))
+                    End If
 
-                    sp.WriteLine(dr_line("Days") & "d" & dr_line("Hours") & "h" & dr_line("Minutes") & "m")
+                End While
 
+                dr_line.Close()
+                sp.WriteLine("-------------------------------")
+                sp.WriteLine("SUBTOTAL: " & Format(precio_total / 1.21, "##,##0.00"))
+                sp.WriteLine("IVA: " & Format(precio_total / 1.21 * 0.21, "##,##0.00"))
+                sp.WriteLine("TOTAL: " & Format(precio_total, "##,##0.00"))
+                sp.WriteLine("-------------------------------")
+                sp.WriteLine("GRACIAS POR SU CONFIANZA")
+                sp.WriteLine("")
+                sp.WriteLine("")
+                sp.WriteLine("")
+                sp.WriteLine("")
+                sp.WriteLine("")
 
-                End If
-                If Not IsDBNull(dr_line("Mensualidad")) Then
-                    sp.WriteLine(dr_line("Mensualidad"))
-                End If
-                If Not IsDBNull(dr_line("observaciones")) And IsDBNull(dr_line("Mensualidad")) Then
-                    sp.WriteLine(dr_line("observaciones"))
-                End If
+                sp.Write(Chr(27) & Chr(109))
+                sp.Write(Chr(27) & Chr(12) & Chr(1))
 
-            End While
-
-            dr_line.Close()
-            sp.WriteLine("-------------------------------")
-            sp.WriteLine("SUBTOTAL: " & Format(precio_total / 1.21, "##,##0.00"))
-            sp.WriteLine("IVA: " & Format(precio_total / 1.21 * 0.21, "##,##0.00"))
-            sp.WriteLine("TOTAL: " & Format(precio_total, "##,##0.00"))
-            sp.WriteLine("-------------------------------")
-            sp.WriteLine("GRACIAS POR SU CONFIANZA")
-            sp.WriteLine("")
-            sp.WriteLine("")
-            sp.WriteLine("")
-            sp.WriteLine("")
-            sp.WriteLine("")
-
-            sp.Write(Chr(27) & Chr(109))
-            sp.Write(Chr(27) & Chr(12) & Chr(1))
-
-            sp.Close()
+            Finally
+                sp.Close()
+            End Try
 
         End Using
 
