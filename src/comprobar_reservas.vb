@@ -13,7 +13,6 @@ Public Class comprobar_reservas
     Dim myConnection As SqlConnection
     Dim myCommand As SqlCommand
     Dim dr_line As SqlDataReader
-    Dim o As String
 
     Dim reservas_canceladas As New List(Of String)
 
@@ -34,7 +33,7 @@ Public Class comprobar_reservas
     Protected Sub comprobar_ocupacion()
 
         Dim fecha_cierre_hoy As DateTime
-        fecha_cierre_hoy = FormatDateTime(Now(), 2)
+        fecha_cierre_hoy = FormatDateTime(Now(), DateFormat.ShortDate)
         Dim fech_max As DateTime = funciones_publicas.ultima_fecha()
 
         Using connection As New SqlConnection(ConfigurationManager.ConnectionStrings("ParkingestionConnectionString").ConnectionString)
@@ -65,10 +64,10 @@ Public Class comprobar_reservas
     Sub enviar_mail_cierre(parking As String, fecha As Date, equipos As String)
         Dim appId As String = ConfigurationManager.AppSettings("appId")
         Dim client_secret As String = ConfigurationManager.AppSettings("clientSecret")
-        Dim tenandId As String = ConfigurationManager.AppSettings("tenantId")
+        Dim tenantId As String = ConfigurationManager.AppSettings("tenantId")
 
 
-        Dim clientApp As IConfidentialClientApplication = ConfidentialClientApplicationBuilder.Create(appId).WithClientSecret(client_secret).WithTenantId(tenandId).Build()
+        Dim clientApp As IConfidentialClientApplication = ConfidentialClientApplicationBuilder.Create(appId).WithClientSecret(client_secret).WithTenantId(tenantId).Build()
         Dim scopes = New String() {"https://outlook.office365.com/.default"}
         Dim auth As AuthenticationResult = clientApp.AcquireTokenForClient(scopes).ExecuteAsync().Result
 
@@ -102,10 +101,10 @@ Public Class comprobar_reservas
     Sub enviar_mail_apertura(parking As String, fecha As Date)
         Dim appId As String = ConfigurationManager.AppSettings("appId")
         Dim client_secret As String = ConfigurationManager.AppSettings("clientSecret")
-        Dim tenandId As String = ConfigurationManager.AppSettings("tenantId")
+        Dim tenantId As String = ConfigurationManager.AppSettings("tenantId")
 
 
-        Dim clientApp As IConfidentialClientApplication = ConfidentialClientApplicationBuilder.Create(appId).WithClientSecret(client_secret).WithTenantId(tenandId).Build()
+        Dim clientApp As IConfidentialClientApplication = ConfidentialClientApplicationBuilder.Create(appId).WithClientSecret(client_secret).WithTenantId(tenantId).Build()
         Dim scopes = New String() {"https://outlook.office365.com/.default"}
         Dim auth As AuthenticationResult = clientApp.AcquireTokenForClient(scopes).ExecuteAsync().Result
 
@@ -137,18 +136,16 @@ Public Class comprobar_reservas
 
     Protected Sub anadir_cierre_bd(parking As Integer, fecha As Date, ocupacion As Integer, Optional forzoso As Integer = 0)
 
-        Dim myConnection As New SqlConnection
-        Dim myCommand As New SqlCommand
-        myConnection = New SqlConnection(ConfigurationManager.ConnectionStrings("ParkingestionConnectionString").ConnectionString)
+        Dim myConnection As New SqlConnection(ConfigurationManager.ConnectionStrings("ParkingestionConnectionString").ConnectionString)
         myConnection.Open()
-        myCommand = New SqlCommand("INSERT INTO cierres_disponibilidad (parking, fecha, ocupacion_para_cierre, forzoso,fecha_creacion) VALUES (@parking, @fecha, @ocupacion,@forzoso,@fecha_creacion)", myConnection)
+        Dim myCommand As New SqlCommand("INSERT INTO cierres_disponibilidad (parking, fecha, ocupacion_para_cierre, forzoso,fecha_creacion) VALUES (@parking, @fecha, @ocupacion,@forzoso,@fecha_creacion)", myConnection)
         myCommand.Parameters.AddWithValue("@parking", parking)
         myCommand.Parameters.AddWithValue("@fecha", fecha)
         myCommand.Parameters.AddWithValue("@ocupacion", ocupacion)
         myCommand.Parameters.AddWithValue("@forzoso", forzoso)
-        myCommand.Parameters.AddWithValue("@fecha_creacion", Convert.ToDateTime(Now).ToShortDateString)
+        myCommand.Parameters.AddWithValue("@fecha_creacion", Now.ToShortDateString)
         Try
-            o = myCommand.ExecuteNonQuery
+            myCommand.ExecuteNonQuery()
         Finally
             myConnection.Close()
         End Try
@@ -167,21 +164,13 @@ Public Class comprobar_reservas
 
         wtabla = FormatDataTable()
         Dim elements As New List(Of String)
-        Dim reserv As reserva
-        Dim telefono As String
-        Dim matricula As String
-        Dim localizador As String
-        Dim entrada As String
-        Dim salida As String
-        Dim importe As String
-        Dim parking As String
 
         Dim appId As String = ConfigurationManager.AppSettings("appId")
         Dim client_secret As String = ConfigurationManager.AppSettings("clientSecret")
-        Dim tenandId As String = ConfigurationManager.AppSettings("tenantId")
+        Dim tenantId As String = ConfigurationManager.AppSettings("tenantId")
 
 
-        Dim clientApp As IConfidentialClientApplication = ConfidentialClientApplicationBuilder.Create(appId).WithClientSecret(client_secret).WithTenantId(tenandId).Build()
+        Dim clientApp As IConfidentialClientApplication = ConfidentialClientApplicationBuilder.Create(appId).WithClientSecret(client_secret).WithTenantId(tenantId).Build()
         Dim scopes = New String() {"https://outlook.office365.com/.default"}
         Dim auth As AuthenticationResult = clientApp.AcquireTokenForClient(scopes).ExecuteAsync().Result
 
@@ -208,11 +197,6 @@ Public Class comprobar_reservas
         view.PropertySet = New PropertySet(BasePropertySet.IdOnly, ItemSchema.Subject, ItemSchema.DateTimeReceived)
         findResults = service.FindItems(WellKnownFolderName.Inbox, view)
 
-        Dim myEmailList As List(Of EmailSession)
-        myEmailList = New List(Of EmailSession)
-
-        Dim nombre_correo_bonito As String
-        Dim correo_sin_tipo As String
         For Each item In findResults.Items
 
             'necesito el correo enviado y el cuerpo
@@ -291,7 +275,7 @@ Public Class comprobar_reservas
             myCommand.Parameters.AddWithValue("@matricula", wreserva.matricula)
             myCommand.Parameters.AddWithValue("@cliente_telefono", wreserva.telefono)
             myCommand.Parameters.AddWithValue("@importe_manual", wreserva.importe)
-            Dim result = myCommand.ExecuteNonQuery
+            myCommand.ExecuteNonQuery()
 
         End Using
     End Sub
@@ -306,7 +290,6 @@ Public Class comprobar_reservas
         Dim parking_id As Integer
         parking_id = 0
 
-        Dim resultados As Integer
         Dim waux As String
 
 
@@ -490,7 +473,6 @@ Public Class comprobar_reservas
     ''' <returns></returns>
     Protected Function buscar_localizador(localizador As String) As String
         buscar_localizador = "0"
-        Dim resultados As Integer
         Dim myCommand As SqlCommand
         Dim dr_line As SqlDataReader
         Using connection As New SqlConnection(ConfigurationManager.ConnectionStrings("ParkingestionConnectionString").ConnectionString)

@@ -18,7 +18,6 @@ Public Module funciones_publicas
     Dim lista_correos As New List(Of String)
     Dim ds As DataSet = New DataSet()
     Dim ds_cierre As DataSet = New DataSet()
-    Dim o As String
     Dim parkimeter, parkapp, parclick, aparcalia, parkingkong As Integer
 
 
@@ -29,9 +28,7 @@ Public Module funciones_publicas
         Dim parte_mensaje As MessagePart
         Dim linea, evento, localizador, nombre_parking As String
         Dim entrada As DateTime
-        Dim dia As String
         Dim salida As DateTime
-        Dim mes As String
         Dim contador As Integer = 0
         Dim forma_pago As Integer
         Dim proveedor, linea_limpia As String
@@ -79,8 +76,8 @@ Public Module funciones_publicas
                         Dim fecha_texto As String
                         Dim lines = New List(Of String)
                         contador = 0
-                        Dim aim = RemoveHTMLTags_onepark(parte_mensaje.GetBodyAsText()).Split(New String() {Environment.NewLine}, StringSplitOptions.None)
-                        For Each line In aim
+                        Dim lineas_cuerpo = RemoveHTMLTags_onepark(parte_mensaje.GetBodyAsText()).Split(New String() {Environment.NewLine}, StringSplitOptions.None)
+                        For Each line In lineas_cuerpo
                             lines.Add(LTrim(RTrim(line)))
                         Next
                         For Each line In lines
@@ -135,8 +132,8 @@ Public Module funciones_publicas
                         Dim texto_cancelacion As String = RemoveHTMLTags_onepark(parte_mensaje.GetBodyAsText())
                         Dim lines = New List(Of String)
                         contador = 0
-                        Dim aim = RemoveHTMLTags_onepark(parte_mensaje.GetBodyAsText()).Split(New String() {Environment.NewLine}, StringSplitOptions.None)
-                        For Each line In aim
+                        Dim lineas_cuerpo = RemoveHTMLTags_onepark(parte_mensaje.GetBodyAsText()).Split(New String() {Environment.NewLine}, StringSplitOptions.None)
+                        For Each line In lineas_cuerpo
                             lines.Add(LTrim(RTrim(line)))
                         Next
                         For Each line In lines
@@ -159,8 +156,8 @@ Public Module funciones_publicas
                         parte_mensaje = mensaje.FindFirstHtmlVersion
                         Dim lines = New List(Of String)
                         contador = 0
-                        Dim aim = RemoveHTMLTags_onepark(parte_mensaje.GetBodyAsText()).Split(New String() {Environment.NewLine}, StringSplitOptions.None)
-                        For Each line In aim
+                        Dim lineas_cuerpo = RemoveHTMLTags_onepark(parte_mensaje.GetBodyAsText()).Split(New String() {Environment.NewLine}, StringSplitOptions.None)
+                        For Each line In lineas_cuerpo
                             linea_limpia = LTrim(RTrim(line)).Replace(vbTab, "")
                             If linea_limpia <> "" Then
                                 lines.Add(linea_limpia)
@@ -296,7 +293,7 @@ Public Module funciones_publicas
                     End If
 
                     If Not reserva_cancelada Then
-                        If comprobar_reserva_con_cierre(CDate(System.Convert.ToDateTime(entrada).ToShortDateString), CInt(nombre_parking), localizador, mensaje.Headers.DateSent, proveedor) = 1 Then
+                        If comprobar_reserva_con_cierre(entrada.Date, CInt(nombre_parking), localizador, mensaje.Headers.DateSent, proveedor) = 1 Then
                             envio_cancelacion = 1
                         Else
                             envio_cancelacion = 0
@@ -395,8 +392,6 @@ Public Module funciones_publicas
         mysqlDatetime = DateTime.Parse(fecha)
 
 
-        mysqlDatetime = mysqlDatetime
-
 
         Return mysqlDatetime
 
@@ -415,7 +410,7 @@ Public Module funciones_publicas
             myCommand.Parameters.AddWithValue("@idparking", parking)
 
             ' Create a DataReader and Execute the SqlCommand.
-            Dim DataReader As Object = myCommand.ExecuteReader
+            Dim DataReader As SqlDataReader = myCommand.ExecuteReader
 
             While DataReader.Read
                 ReturnValue = DataReader("equipos")
@@ -479,7 +474,7 @@ Public Module funciones_publicas
             End If
 
 
-            o = myCommand.ExecuteNonQuery
+            myCommand.ExecuteNonQuery()
         End Using
     End Sub
     Public Sub anular_reserva_en_bd(localizador As String)
@@ -491,7 +486,7 @@ Public Module funciones_publicas
 
             myCommand = New SqlCommand("UPDATE reservas SET anulada=1 WHERE localizador=@localizador", myConnection)
             myCommand.Parameters.AddWithValue("@localizador", localizador)
-            o = myCommand.ExecuteNonQuery
+            myCommand.ExecuteNonQuery()
         End Using
     End Sub
     Public Function buscar_localizador(localizador As String) As Boolean
@@ -611,13 +606,12 @@ Public Module funciones_publicas
     End Sub
     Public Sub comprobar_cierre_manual(fecha As String, parking As Integer, nombre As String)
         Dim reservas As Integer = 0
-        Dim fecha1 As String = fecha
         Dim equipos As String = ""
         Using conn As New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("ParkingestionConnectionString").ConnectionString)
             ' Open the connection
             conn.Open()
             myCommand = New SqlCommand("SELECT equipos,dbo.ocupacion_maxima.parking, COUNT(dbo.reservas.parking) AS reservas, CASE WHEN DATEPART(dw,@fecha) = 1 then lunes WHEN DATEPART(dw,@fecha) =2 then martes when DATEPART(dw,@fecha) =3 then miercoles when DATEPART(dw,@fecha) = 4 then jueves when DATEPART(dw,@fecha) =5 then viernes when DATEPART(dw,@fecha) =6 then sabado when DATEPART(dw,@fecha) =7 then domingo  END as ocupacion, dbo.parking.nombre  FROM dbo.ocupacion_maxima   INNER JOIN dbo.reservas ON dbo.ocupacion_maxima.parking = dbo.reservas.parking   INNER JOIN dbo.parking ON dbo.reservas.parking = dbo.parking.idparking   WHERE idparking= @parking and (@fecha BETWEEN CONVERT(date, dbo.reservas.entrada)  AND CONVERT(date, dbo.reservas.salida))   and @fecha BETWEEN CONVERT(date, dbo.ocupacion_maxima.fecha_inicio) and CONVERT(date, dbo.ocupacion_maxima.fecha_fin) and lavado=0  GROUP BY dbo.ocupacion_maxima.parking, dbo.ocupacion_maxima.ocupacion, dbo.parking.nombre, lunes, martes, miercoles, jueves, viernes, sabado, domingo,equipos", conn)
-            myCommand.Parameters.AddWithValue("@fecha", fecha1)
+            myCommand.Parameters.AddWithValue("@fecha", fecha)
             myCommand.Parameters.AddWithValue("@parking", parking)
             dr_line = myCommand.ExecuteReader
 
@@ -633,37 +627,31 @@ Public Module funciones_publicas
         End Using
     End Sub
     Public Sub anadir_cierre_bd(parking As Integer, fecha As DateTime, ocupacion As Integer, Optional forzoso As Integer = 0)
-        Dim conn As New SqlConnection
-        Dim myCommand As New SqlCommand
-
-        conn = New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("ParkingestionConnectionString").ConnectionString)
+        Dim conn As New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("ParkingestionConnectionString").ConnectionString)
         conn.Open()
 
-        myCommand = New SqlCommand("INSERT INTO cierres_disponibilidad (parking, fecha, ocupacion_para_cierre, forzoso,fecha_creacion) VALUES (@parking, @fecha, @ocupacion,@forzoso,@fecha_creacion)", conn)
+        Dim myCommand As New SqlCommand("INSERT INTO cierres_disponibilidad (parking, fecha, ocupacion_para_cierre, forzoso,fecha_creacion) VALUES (@parking, @fecha, @ocupacion,@forzoso,@fecha_creacion)", conn)
         myCommand.Parameters.AddWithValue("@parking", parking)
         myCommand.Parameters.AddWithValue("@fecha", fecha)
         myCommand.Parameters.AddWithValue("@ocupacion", ocupacion)
         myCommand.Parameters.AddWithValue("@forzoso", forzoso)
-        myCommand.Parameters.AddWithValue("@fecha_creacion", System.Convert.ToDateTime(Now).ToShortDateString)
+        myCommand.Parameters.AddWithValue("@fecha_creacion", Now.ToShortDateString)
         Try
-            o = myCommand.ExecuteNonQuery
+            myCommand.ExecuteNonQuery()
         Finally
             conn.Close()
         End Try
     End Sub
     Public Sub anular_cierre_bd(parking As Integer, fecha As DateTime)
-        Dim conn As New SqlConnection
-        Dim myCommand As New SqlCommand
-
-        conn = New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("ParkingestionConnectionString").ConnectionString)
+        Dim conn As New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("ParkingestionConnectionString").ConnectionString)
         conn.Open()
 
-        myCommand = New SqlCommand("DELETE FROM cierres_disponibilidad  WHERE parking=@parking and fecha= @fecha", conn)
+        Dim myCommand As New SqlCommand("DELETE FROM cierres_disponibilidad  WHERE parking=@parking and fecha= @fecha", conn)
         myCommand.Parameters.AddWithValue("@parking", parking)
         myCommand.Parameters.AddWithValue("@fecha", fecha)
 
         Try
-            o = myCommand.ExecuteNonQuery
+            myCommand.ExecuteNonQuery()
         Finally
             conn.Close()
         End Try
@@ -726,7 +714,7 @@ Public Module funciones_publicas
         mailClient.Send(msg)
     End Sub
     Public Sub buscar_direccion_correos()
-        Dim cmd As SqlCommand = New SqlCommand
+        Dim cmd As SqlCommand
         Dim dr As SqlDataReader
         Dim correo As String
 
@@ -820,16 +808,16 @@ Public Module funciones_publicas
 
     End Function
     Public Function comprobar_reserva_con_cierre(fecha As DateTime, parking As Integer, localizador As String, fecha_correo As DateTime, empresa As String) As Integer
-        Dim lavado As Integer = 0
+        Dim resultado As Integer = 0
         Using conn As New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("ParkingestionConnectionString").ConnectionString)
             conn.Open()
             myCommand = New SqlCommand("SELECT * FROM cierres_disponibilidad where CONVERT(date, fecha)= CONVERT(date, @fecha) and parking=@parking", conn)
-            myCommand.Parameters.AddWithValue("@fecha", System.Convert.ToDateTime(fecha).ToShortDateString)
+            myCommand.Parameters.AddWithValue("@fecha", fecha.ToShortDateString)
             myCommand.Parameters.AddWithValue("@parking", parking)
             Dim dr_line As SqlDataReader
             dr_line = myCommand.ExecuteReader
             While dr_line.Read
-                lavado = 1
+                resultado = 1
                 If Not (empresa = "ElParking" And buscar_maquinaria(parking) = "ImasDtres") Then
                     enviar_mail_reserva_sin_plaza(localizador, empresa, dr_line("fecha_creacion"), parking)
                 End If
@@ -840,7 +828,7 @@ Public Module funciones_publicas
             dr_line.Close()
 
         End Using
-        Return lavado
+        Return resultado
 
 
     End Function
@@ -949,7 +937,7 @@ Public Module funciones_publicas
                 myCommand.Parameters.AddWithValue("@fecha", fecha)
             End If
 
-            resultado = ((myCommand.ExecuteScalar))
+            resultado = myCommand.ExecuteScalar
         End Using
 
         Return resultado
@@ -966,11 +954,10 @@ Public Module funciones_publicas
                         conn.Open()
                         myCommand = New SqlCommand("if not exists (SELECT * from mensualidades where idcontrato=@idcontrato and mensualidad=@mensualidad) INSERT INTO mensualidades (idcontrato,mensualidad,pagado) VALUES (@idcontrato,@mensualidad,@pagado)", conn)
                         myCommand.Parameters.Add("@idcontrato", SqlDbType.Int).Value = contrato
-                        resultado = System.Convert.ToDateTime(fecha3)
                         myCommand.Parameters.AddWithValue("@pagado", 0)
-                        myCommand.Parameters.Add("@mensualidad", SqlDbType.Date).Value = System.Convert.ToDateTime(fecha3)
+                        myCommand.Parameters.Add("@mensualidad", SqlDbType.Date).Value = fecha3
 
-                        Dim Val As String = (myCommand.ExecuteNonQuery)
+                        myCommand.ExecuteNonQuery()
                     End Using
                 Catch ex As Exception
                     resultado = ex.ToString
@@ -993,8 +980,8 @@ Public Module funciones_publicas
                     myCommand = New SqlCommand("INSERT INTO mensualidades (idcliente,mensualidad,pagado) VALUES (@cliente, @mensualidad,@pagado)", conn)
                     myCommand.Parameters.Add("@cliente", SqlDbType.Int).Value = cliente
                     myCommand.Parameters.AddWithValue("@pagado", 0)
-                    myCommand.Parameters.Add("@mensualidad", SqlDbType.Date).Value = System.Convert.ToDateTime(fecha2)
-                    Dim Val As String = (myCommand.ExecuteNonQuery)
+                    myCommand.Parameters.Add("@mensualidad", SqlDbType.Date).Value = fecha2
+                    myCommand.ExecuteNonQuery()
                 End Using
             Catch ex As Exception
                 resultado = ex.ToString
@@ -1005,7 +992,7 @@ Public Module funciones_publicas
 
 
     Public Sub imprimir_factura(operacion As Integer, parking As Integer, idcliente As Integer)
-        Dim nombre, direccionp, codigo, ciudad, provincia, razonsocial, azonsocial_direccion, razonsocial_ciudad, razonsocial_provincia, razonsocial_cp, cif As String
+        Dim nombre, direccionp, codigo, ciudad, provincia, razonsocial, razonsocial_direccion, razonsocial_ciudad, razonsocial_provincia, razonsocial_cp, cif As String
         Dim precio_total As Double
         Dim horario1, horario2 As String
         nombre = ""
@@ -1014,7 +1001,7 @@ Public Module funciones_publicas
         ciudad = ""
         provincia = ""
         razonsocial = ""
-        azonsocial_direccion = ""
+        razonsocial_direccion = ""
         razonsocial_ciudad = ""
         razonsocial_provincia = ""
         razonsocial_cp = ""
@@ -1042,7 +1029,7 @@ Public Module funciones_publicas
                 cif = dr_line("cif")
                 horario1 = dr_line("horario1")
                 horario2 = dr_line("horario2")
-                azonsocial_direccion = dr_line("razonsocial_direccion")
+                razonsocial_direccion = dr_line("razonsocial_direccion")
                 razonsocial_ciudad = dr_line("razonsocial_ciudad")
                 razonsocial_provincia = dr_line("razonsocial_provincia")
                 razonsocial_cp = dr_line("razonsocial_cp")
@@ -1056,7 +1043,7 @@ Public Module funciones_publicas
                 sp.WriteLine("EMITIDO POR:")
                 sp.WriteLine(razonsocial)
                 sp.WriteLine(cif)
-                sp.WriteLine(azonsocial_direccion)
+                sp.WriteLine(razonsocial_direccion)
                 sp.WriteLine(razonsocial_cp & " / " & razonsocial_ciudad & " / " & razonsocial_provincia)
                 sp.WriteLine("-------------------------------")
                 sp.WriteLine("EXPEDIDO EN:")
@@ -1069,10 +1056,10 @@ Public Module funciones_publicas
                 myCommand = New SqlCommand("SELECT * from vista_imprimir_recibo where idoperaciones=@idoperaciones", conn)
                 myCommand.Parameters.AddWithValue("@idoperaciones", operacion)
                 dr_line = myCommand.ExecuteReader
-                Dim fechas As Integer = 0
+                Dim cabecera_impresa As Integer = 0
 
                 While dr_line.Read
-                    If fechas = 0 Then
+                    If cabecera_impresa = 0 Then
                         sp.WriteLine("FACTURADO A:")
                         If Not IsDBNull(dr_line("nombre")) Then
 
@@ -1107,7 +1094,7 @@ Public Module funciones_publicas
 
                         End If
                         sp.WriteLine("-------------------------------")
-                        fechas = 1
+                        cabecera_impresa = 1
                     End If
                     sp.WriteLine(dr_line("concepto") & "        " & dr_line("importe"))
                     precio_total = precio_total + CDbl(dr_line("importe"))
@@ -1406,16 +1393,16 @@ Public Module funciones_publicas
         Return resultado
     End Function
     Function _ping(direccion As String) As Boolean
-        Dim apagar As Boolean = False
+        Dim responde As Boolean = False
         Dim i As Integer
-        Do Until i > 10 Or apagar = True
+        Do Until i > 10 Or responde = True
             If My.Computer.Network.Ping(direccion) Then
-                apagar = True
+                responde = True
 
             End If
             i = i + 1
         Loop
-        Return apagar
+        Return responde
     End Function
     Public Sub ping_zerotier()
         Dim myCommand As SqlCommand
@@ -1477,7 +1464,7 @@ Public Module funciones_publicas
             myCommand.Parameters.AddWithValue("@cliente_email", cliente_email)
             myCommand.Parameters.AddWithValue("@matricula", matricula)
             myCommand.Parameters.AddWithValue("@observaciones", observaciones)
-            Dim Val As Integer = (myCommand.ExecuteNonQuery)
+            myCommand.ExecuteNonQuery()
         End Using
     End Sub
     Public Function buscar_parking_imasdtres(idparking As Integer) As Integer
@@ -1544,7 +1531,7 @@ Public Module funciones_publicas
 
             myCommand = New SqlCommand("UPDATE reservas SET anulada = 1 WHERE localizador=@localizador;", myConnection)
             myCommand.Parameters.AddWithValue("@localizador", localizador)
-            Dim Val As Integer = (myCommand.ExecuteNonQuery)
+            myCommand.ExecuteNonQuery()
         End Using
     End Sub
 End Module
